@@ -7,6 +7,8 @@ Public Class ImagePreviewControl
     Inherits ScrollableControl
 
     Private _image As Bitmap
+    Private _translatedImage As Bitmap
+    Private _showTranslated As Boolean
     Private _regions As IList(Of TranslationRegion) = New List(Of TranslationRegion)()
     Private _selectedRegion As TranslationRegion
     Private _zoom As Single = 1.0F
@@ -22,6 +24,11 @@ Public Class ImagePreviewControl
     Public Event RegionChanged(region As TranslationRegion)
     Public Event RegionAdded(region As TranslationRegion)
     Public Event RegionDeleted(region As TranslationRegion)
+    ''' <summary>
+    ''' Raised by ShowOriginal and ShowTranslated; the owner renders the translation and hands it
+    ''' over with SetTranslatedImage.
+    ''' </summary>
+    Public Event ViewChanged()
 
     Public Sub New()
         DoubleBuffered = True
@@ -69,6 +76,7 @@ Public Class ImagePreviewControl
     Public Sub SetOwnedImage(image As Bitmap)
         If _image IsNot Nothing Then _image.Dispose()
         _image = image
+        SetTranslatedImage(Nothing)
         _zoom = 1.0F
         RecalculateScrollSize()
         Invalidate()
@@ -79,7 +87,35 @@ Public Class ImagePreviewControl
         Regions = New List(Of TranslationRegion)()
     End Sub
 
-    Public Sub ResetZoom()
+    Public ReadOnly Property IsTranslatedView As Boolean
+        Get
+            Return _showTranslated
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Takes ownership of the rendered translation of the current image. It has the source's
+    ''' size, so the regions and the zoom stay where they are.
+    ''' </summary>
+    Public Sub SetTranslatedImage(image As Bitmap)
+        If _translatedImage IsNot Nothing Then _translatedImage.Dispose()
+        _translatedImage = image
+        Invalidate()
+    End Sub
+
+    Public Sub ShowOriginal()
+        _showTranslated = False
+        RaiseEvent ViewChanged()
+        Invalidate()
+    End Sub
+
+    Public Sub ShowTranslated()
+        _showTranslated = True
+        RaiseEvent ViewChanged()
+        Invalidate()
+    End Sub
+
+    Public Sub FitZoom()
         _zoom = 1.0F
         RecalculateScrollSize()
         Invalidate()
@@ -90,6 +126,7 @@ Public Class ImagePreviewControl
             _image.Dispose()
             _image = Nothing
         End If
+        If disposing Then SetTranslatedImage(Nothing)
         MyBase.Dispose(disposing)
     End Sub
 
@@ -230,9 +267,9 @@ Public Class ImagePreviewControl
         e.Graphics.InterpolationMode = InterpolationMode.HighQualityBicubic
         e.Graphics.PixelOffsetMode = PixelOffsetMode.HighQuality
         Dim displayRect = GetImageDisplayRectangle()
-        e.Graphics.DrawImage(_image, displayRect)
+        e.Graphics.DrawImage(If(_showTranslated AndAlso _translatedImage IsNot Nothing, _translatedImage, _image), displayRect)
 
-        For Each region In _regions
+        For Each region As TranslationRegion In _regions
             Dim rect = ImageToClient(region.Bounds)
             ' The selected region is drawn in orange-red, regions needing review in gold, and the
             ' rest in green.

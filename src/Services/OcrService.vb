@@ -6,6 +6,7 @@ Imports System.Threading
 Imports System.Threading.Tasks
 Imports ShoppingImageAiPro.Models
 Imports Tesseract
+Imports ImageFormat = System.Drawing.Imaging.ImageFormat
 
 Namespace Services
     ''' <summary>

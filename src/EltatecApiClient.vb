@@ -5,7 +5,7 @@ Imports System.Text
 Imports Newtonsoft.Json
 
 Public NotInheritable Class EltatecApiClient
-    Public Const ApiBaseUrl As String = "https://eltatec.example/api/"
+    Public Shared ReadOnly ApiBaseUrl As String = If(Environment.GetEnvironmentVariable("ELTATEC_API_URL"), "https://eltatec.example/api/")
 
     Private Const DefaultTimeoutMilliseconds As Integer = 15000
 

@@ -66,7 +66,7 @@ Public NotInheritable Class FeedbackService
         }
 
         Try
-            Using httpRequest = New HttpRequestMessage(HttpMethod.Post, "https://eltatec.store/api/Feedback")
+            Using httpRequest = New HttpRequestMessage(HttpMethod.Post, If(Environment.GetEnvironmentVariable("ELTATEC_API_URL"), "https://eltatec.store/api/") & "Feedback")
                 httpRequest.Content = New StringContent(request.ToString(Formatting.None), Encoding.UTF8, "application/json")
                 Using response = Await _client.SendAsync(httpRequest).ConfigureAwait(False)
                     ' The body is parsed even for error statuses so that the server's own message

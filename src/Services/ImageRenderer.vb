@@ -23,8 +23,9 @@ Namespace Services
                 Dim box = Rectangle.Intersect(region.Bounds, New Rectangle(0, 0, output.Width, output.Height))
                 If box.Width < 1 OrElse box.Height < 1 Then Continue For
                 ' Both colours are read before anything is removed, while the source text is still there.
-                Dim background = If(region.AutoBackgroundColor, SampleBorderColor(output, box), Color.FromArgb(region.BackgroundArgb))
-                Dim textColor = If(region.AutoTextColor, FindTextColor(output, box, background), Color.FromArgb(region.TextArgb))
+                Dim sampled = SampleBorderColor(output, box)
+                Dim background = If(region.AutoBackgroundColor, sampled, Color.FromArgb(region.BackgroundArgb))
+                Dim textColor = If(region.AutoTextColor, FindTextColor(output, box, sampled, background), Color.FromArgb(region.TextArgb))
                 Select Case region.RestoreMode
                     Case BackgroundRestoreMode.Auto
                         FillFromSurroundings(output, box)
@@ -91,20 +92,20 @@ Namespace Services
         End Function
 
         ''' <summary>
-        ''' The average of the pixels that differ most from the background; with no clear ink in the
-        ''' box, black or white, whichever stands out from the background.
+        ''' The average of the pixels that differ clearly from the box's own background; with no
+        ''' clear ink in the box, black or white, whichever stands out from the fill.
         ''' </summary>
-        Private Shared Function FindTextColor(image As Bitmap, box As Rectangle, background As Color) As Color
+        Private Shared Function FindTextColor(image As Bitmap, box As Rectangle, sampled As Color, fill As Color) As Color
             Dim ink As New List(Of Color)()
             Dim stepX = Math.Max(1, box.Width \ 80), stepY = Math.Max(1, box.Height \ 40)
             For y = box.Top To box.Bottom - 1 Step stepY
                 For x = box.Left To box.Right - 1 Step stepX
                     Dim c = image.GetPixel(x, y)
-                    If Distance(c, background) >= 120 Then ink.Add(c)
+                    If Distance(c, sampled) >= 120 Then ink.Add(c)
                 Next
             Next
             If ink.Count = 0 Then
-                Return If(background.R * 0.299 + background.G * 0.587 + background.B * 0.114 > 140, Color.Black, Color.White)
+                Return If(fill.R * 0.299 + fill.G * 0.587 + fill.B * 0.114 > 140, Color.Black, Color.White)
             End If
             Return Color.FromArgb(CInt(ink.Average(Function(c) c.R)), CInt(ink.Average(Function(c) c.G)), CInt(ink.Average(Function(c) c.B)))
         End Function
@@ -126,6 +127,7 @@ Namespace Services
             Using g = Graphics.FromImage(image), format As New StringFormat()
                 g.TextRenderingHint = TextRenderingHint.AntiAlias
                 g.SmoothingMode = SmoothingMode.HighQuality
+                g.SetClip(box)
                 format.Alignment = If(region.Alignment = HorizontalTextAlignment.Left, StringAlignment.Near, If(region.Alignment = HorizontalTextAlignment.Right, StringAlignment.Far, StringAlignment.Center))
                 format.LineAlignment = StringAlignment.Center
                 Dim font As Font = Nothing

@@ -14,7 +14,7 @@ Imports ShoppingImageAiPro.Models
 
 Namespace Services
     Public Class OpenAiTranslationService
-        Private Const Endpoint As String = "https://api.openai.com/v1/responses"
+        Private Shared ReadOnly Endpoint As String = If(Environment.GetEnvironmentVariable("OPENAI_BASE_URL"), "https://api.openai.com/v1").TrimEnd("/"c) & "/responses"
 
         Private ReadOnly _apiKeyManager As ApiKeyManager
         Private ReadOnly _logger As AppLogger

@@ -63,7 +63,7 @@ Partial Public Class MainForm
         Catch ex As Exception
             _logger.Error("영역 번역 실패: " & ex.ToString())
             _lblStatus.Text = AppLogger.Sanitize(ex.Message)
-            MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "영역 번역", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ShowWarning("영역 번역", ex)
         Finally
             _btnTranslateRegion.Enabled = True
         End Try
@@ -113,7 +113,7 @@ Partial Public Class MainForm
             Call New ApiKeyManager().Save(_txtApiKey.Text)
             MessageBox.Show(Me, "API Key를 이 PC에 저장했습니다.", "OpenAI API Key", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
-            MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "OpenAI API Key", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ShowWarning("OpenAI API Key", ex)
         End Try
     End Sub
 
@@ -131,7 +131,7 @@ Partial Public Class MainForm
             MessageBox.Show(Me, "OpenAI API에 연결했습니다. (" & _settings.SelectedModel & ")", "연결 테스트", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             _lblStatus.Text = "OpenAI 연결 실패"
-            MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "연결 테스트", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ShowWarning("연결 테스트", ex)
         End Try
     End Sub
 End Class

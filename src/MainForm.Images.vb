@@ -190,7 +190,7 @@ Partial Public Class MainForm
                 Next
                 MessageBox.Show(Me, matched & "개 이미지에 상품코드를 적용했습니다.", "Excel 상품코드", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Catch ex As Exception
-                MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "Excel 상품코드", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                ShowWarning("Excel 상품코드", ex)
             End Try
         End Using
     End Sub
@@ -202,7 +202,7 @@ Partial Public Class MainForm
                 Call New ProjectFileService().Save(dialog.FileName, _settings, _items)
                 _lblStatus.Text = "프로젝트를 저장했습니다: " & dialog.FileName
             Catch ex As Exception
-                MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "프로젝트 저장", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                ShowWarning("프로젝트 저장", ex)
             End Try
         End Using
     End Sub
@@ -246,7 +246,7 @@ Partial Public Class MainForm
             _settings.LastPresetName = _cmbPreset.Text.Trim()
             RefreshPresetNames()
         Catch ex As Exception
-            MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "프리셋", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ShowWarning("프리셋", ex)
         End Try
     End Sub
 
@@ -258,7 +258,7 @@ Partial Public Class MainForm
             ApplySettingsToControls()
             _lblStatus.Text = "프리셋을 불러왔습니다: " & preset.Name
         Catch ex As Exception
-            MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "프리셋", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ShowWarning("프리셋", ex)
         End Try
     End Sub
 

@@ -27,6 +27,15 @@ Partial Public Class MainForm
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Shows a failure's message; an argument error shows its first line, without the parameter
+    ''' name that the framework adds.
+    ''' </summary>
+    Private Sub ShowWarning(title As String, ex As Exception)
+        Dim message = If(TypeOf ex Is ArgumentException, ex.Message.Split(ChrW(10))(0).TrimEnd(), ex.Message)
+        MessageBox.Show(Me, AppLogger.Sanitize(message), title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+    End Sub
+
     Private Function RequireCurrentItem() As Boolean
         If _currentItem IsNot Nothing Then Return True
         MessageBox.Show(Me, "목록에서 이미지를 선택하세요.", ProductInfo.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -58,7 +67,7 @@ Partial Public Class MainForm
             MessageBox.Show(Me, "저장했습니다: " & outputPath, "현재 번역본 저장", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
             _logger.Error("현재 번역본 저장 실패: " & ex.ToString())
-            MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "현재 번역본 저장", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ShowWarning("현재 번역본 저장", ex)
         End Try
     End Sub
 
@@ -71,7 +80,7 @@ Partial Public Class MainForm
                 form.ShowDialog(Me)
             End Using
         Catch ex As Exception
-            MessageBox.Show(Me, AppLogger.Sanitize(ex.Message), "좌우 비교", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+            ShowWarning("좌우 비교", ex)
         End Try
     End Sub
 

@@ -276,6 +276,10 @@ Partial Public Class MainForm
             MessageBox.Show(Me, "결과 폴더가 설정되지 않았거나 존재하지 않습니다.", "결과폴더 열기", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
         End If
-        Process.Start(_settings.OutputFolder)
+        Try
+            Process.Start(_settings.OutputFolder)
+        Catch ex As Exception
+            ShowWarning("결과폴더 열기", ex)
+        End Try
     End Sub
 End Class

@@ -136,7 +136,7 @@ Partial Public Class MainForm
     ''' </summary>
     Private Sub PreviewRegionAdded(region As TranslationRegion)
         If _currentItem Is Nothing Then Return
-        ApplyRegionDefaults(region)
+        TranslationPipeline.ApplyRegionDefaults(region, _settings)
         If _currentItem.Translation Is Nothing Then
             _currentItem.Translation = New ImageTranslationResult() With {
                 .SourceLanguage = _settings.SourceLanguage,
@@ -150,12 +150,6 @@ Partial Public Class MainForm
 
     Private Sub PreviewRegionDeleted(region As TranslationRegion)
         RefreshTranslatedView()
-    End Sub
-
-    Private Sub ApplyRegionDefaults(region As TranslationRegion)
-        region.FontName = _settings.DefaultFontName
-        region.RestoreMode = _settings.DefaultRestoreMode
-        region.FontSize = Math.Max(_settings.MinFontSize, CSng(Math.Round(region.Height * 0.7)))
     End Sub
 
     Private Sub BackgroundModeChanged(sender As Object, e As EventArgs)

@@ -47,9 +47,7 @@ Namespace Services
                     For Each section In sections
                         Dim regions = Await _ocr.DetectAsync(section.Image, settings.SourceLanguage, cancellationToken).ConfigureAwait(False)
                         For Each region In regions
-                            region.FontName = settings.DefaultFontName
-                            region.RestoreMode = settings.DefaultRestoreMode
-                            region.FontSize = Math.Max(settings.MinFontSize, CSng(Math.Round(region.Height * 0.7)))
+                            ApplyRegionDefaults(region, settings)
                         Next
                         item.Status = ImageJobStatus.Translating
                         item.StatusMessage = "번역 중"
@@ -80,6 +78,16 @@ Namespace Services
             SetFinalStatus(item)
             Return True
         End Function
+
+        ''' <summary>
+        ''' A new region, found by OCR or drawn by hand, takes the default font and restore mode and
+        ''' a font size from its height.
+        ''' </summary>
+        Public Shared Sub ApplyRegionDefaults(region As TranslationRegion, settings As AppSettings)
+            region.FontName = settings.DefaultFontName
+            region.RestoreMode = settings.DefaultRestoreMode
+            region.FontSize = Math.Max(settings.MinFontSize, CSng(Math.Round(region.Height * 0.7)))
+        End Sub
 
         Private Shared Sub SetFinalStatus(item As ImageWorkItem)
             Dim review = item.Translation.Regions.Any(Function(r) r.ReviewRequired)

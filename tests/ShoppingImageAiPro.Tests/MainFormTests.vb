@@ -58,6 +58,32 @@ Public Class MainFormTests
     End Sub
 
     <Fact>
+    Public Sub BatchGoesOnAfterAFailureAndStopCancelsTheRest()
+        Dim folder = NewFolder(), output = Path.Combine(folder, "out")
+        Dim items = {"a", "b", "c", "d"}.Select(Function(n) New ImageWorkItem With {.FilePath = MakeTextImage(Path.Combine(folder, n & ".png"), 80, 40)}).ToList()
+        File.WriteAllText(items(1).FilePath, "broken")
+        Dim form = OpenForm()
+        Dim settings = CType(GetField(form, "_settings"), AppSettings)
+        settings.OutputFolder = output
+        Dim processGeneral = GetType(MainForm).GetMethod("ProcessGeneralAsync", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
+        Dim used As New HashSet(Of String)()
+        Dim work As Func(Of ImageWorkItem, BatchSummary, CancellationToken, Task) =
+            Async Function(item, batch, token)
+                Await CType(processGeneral.Invoke(Nothing, {item, settings, used, batch, token}), Task)
+                If item Is items(2) Then Invoke(form, "StopWork", Nothing, EventArgs.Empty)
+            End Function
+        Dim run = CType(Invoke(form, "RunItemsAsync", items, work), Task(Of BatchSummary))
+        PumpUntil(Function() run.IsCompleted)
+        Assert.Equal({ImageJobStatus.Completed, ImageJobStatus.Failed, ImageJobStatus.Completed, ImageJobStatus.Cancelled}, items.Select(Function(i) i.Status).ToArray())
+        Assert.Equal(2, run.Result.Success)
+        Assert.Equal(1, run.Result.Failed)
+        Assert.Equal(1, run.Result.Cancelled)
+        Assert.Equal(2, Directory.GetFiles(output).Length)
+        Assert.Equal("전체 4 | 완료 2 | 실패 1 | 검토필요 0", CType(GetField(form, "_lblSummary"), Label).Text)
+        form.Close()
+    End Sub
+
+    <Fact>
     Public Sub DrawnRegionStartsATranslationAndEditsShowInTheTranslatedView()
         Dim folder = NewFolder()
         Dim image = MakeTextImage(Path.Combine(folder, "r.png"), 300, 120, ("OLD", 20, 30))

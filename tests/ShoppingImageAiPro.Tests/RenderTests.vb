@@ -86,6 +86,29 @@ Public Class RenderTests
     End Sub
 
     <Fact>
+    Public Sub ImageWatermarkIsTiledAtItsOpacity()
+        Dim markPath = Path.Combine(NewFolder(), "mark.png")
+        Using mark As New Bitmap(40, 20), g = Graphics.FromImage(mark)
+            g.Clear(Color.Red)
+            mark.Save(markPath, Imaging.ImageFormat.Png)
+        End Using
+        Dim settings As New AppSettings With {.WatermarkEnabled = True, .WatermarkImagePath = markPath, .WatermarkOpacity = 50,
+            .WatermarkScalePercent = 10, .WatermarkMargin = 10, .RepeatWatermark = True}
+        Using source As New Bitmap(400, 400), g = Graphics.FromImage(source)
+            g.Clear(Color.White)
+            Using processed = ImageRenderer.ApplyGeneralProcessing(source, settings)
+                ' 10% of 400 px is a 40x20 mark, every 60 px across and 40 px down from (10, 10).
+                For Each p In {New Point(20, 15), New Point(320, 335)}
+                    Dim c = processed.GetPixel(p.X, p.Y)
+                    Assert.InRange(CInt(c.G), 100, 160)
+                    Assert.Equal(255, CInt(c.R))
+                Next
+                Assert.Equal(Color.White.ToArgb(), processed.GetPixel(55, 15).ToArgb())
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub TransparentCanvasSurvivesAsPngOnly()
         Dim folder = NewFolder()
         Dim item As New ImageWorkItem With {.FilePath = MakeTextImage(Path.Combine(folder, "t.png"), 100, 50)}

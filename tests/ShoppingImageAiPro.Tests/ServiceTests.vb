@@ -58,6 +58,25 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub ProjectKeepsItemsTranslationsAndSettingsAndRefusesABrokenFile()
+        Dim folder = NewFolder(), projectPath = Path.Combine(folder, "p.json")
+        Dim item As New ImageWorkItem With {.FilePath = "/photos/a.png", .ProductCode = "P-9", .SelectedForAi = False, .Status = ImageJobStatus.Failed, .StatusMessage = "실패"}
+        item.Translation = New ImageTranslationResult()
+        item.Translation.Regions.Add(New TranslationRegion With {.Id = 3, .TranslatedText = "번역", .X = 5})
+        Dim service As New ProjectFileService()
+        service.Save(projectPath, New AppSettings With {.JpegQuality = 61}, {item})
+        Dim loaded = service.Load(projectPath)
+        Assert.Equal(61, loaded.Settings.JpegQuality)
+        Dim back = loaded.Items.Single()
+        Assert.Equal("P-9", back.ProductCode)
+        Assert.False(back.SelectedForAi)
+        Assert.Equal(ImageJobStatus.Failed, back.Status)
+        Assert.Equal("번역", back.Translation.Regions.Single().TranslatedText)
+        File.WriteAllText(projectPath, "{ broken")
+        Assert.ThrowsAny(Of Exception)(Function() service.Load(projectPath))
+    End Sub
+
+    <Fact>
     Public Sub PresetsAreSavedLoadedAndDeletedAndNeedAName()
         Dim manager As New PresetManager()
         manager.Save("행사용", New AppSettings With {.JpegQuality = 55, .WatermarkText = "SALE"})

@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports Newtonsoft.Json
 Imports ShoppingImageAiPro.Controls
 Imports ShoppingImageAiPro.Models

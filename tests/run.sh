@@ -16,7 +16,8 @@ trap 'kill $STANDIN 2>/dev/null || true' EXIT
 export OPENAI_BASE_URL="http://127.0.0.1:$PORT/v1" ELTATEC_API_URL="http://127.0.0.1:$PORT/api/" FEEDBACK_FILE="$XDG_DATA_HOME/feedback.jsonl"
 for _ in $(seq 50); do curl -s -o /dev/null "http://127.0.0.1:$PORT/" && break; sleep 0.2; done
 set +e
-timeout 1200 xvfb-run -a -s "-screen 0 1600x1000x24" mono "$HOME/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe" \
+RUNNER="$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
+timeout 1200 xvfb-run -a -s "-screen 0 1600x1000x24" mono "$RUNNER" \
     tests/ShoppingImageAiPro.Tests/bin/Debug/net48/ShoppingImageAiPro.Tests.dll -parallel none "$@" | tee "$XDG_DATA_HOME/xunit.log"
 status=${PIPESTATUS[0]}
 summary=$(grep -oE "Total: [0-9]+, Errors: [0-9]+, Failed: [0-9]+, Skipped: [0-9]+" "$XDG_DATA_HOME/xunit.log" | tail -1)

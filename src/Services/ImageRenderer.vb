@@ -23,7 +23,8 @@ Namespace Services
                 Dim box = Rectangle.Intersect(region.Bounds, New Rectangle(0, 0, output.Width, output.Height))
                 If box.Width < 1 OrElse box.Height < 1 Then Continue For
                 ' Both colours are read before anything is removed, while the source text is still there.
-                Dim sampled = SampleBorderColor(output, box)
+                ' OCR's own background sample: the median, by brightness, of the box's border.
+                Dim sampled = OcrService.SampleBackground(output, box)
                 Dim background = If(region.AutoBackgroundColor, sampled, Color.FromArgb(region.BackgroundArgb))
                 Dim textColor = If(region.AutoTextColor, FindTextColor(output, box, sampled, background), Color.FromArgb(region.TextArgb))
                 Select Case region.RestoreMode
@@ -76,22 +77,6 @@ Namespace Services
         End Sub
 
         ''' <summary>
-        ''' The median, by brightness, of the pixels on the box's border.
-        ''' </summary>
-        Private Shared Function SampleBorderColor(image As Bitmap, box As Rectangle) As Color
-            Dim samples As New List(Of Color)()
-            For x = box.Left To box.Right - 1 Step Math.Max(1, box.Width \ 16)
-                samples.Add(image.GetPixel(x, box.Top))
-                samples.Add(image.GetPixel(x, box.Bottom - 1))
-            Next
-            For y = box.Top To box.Bottom - 1 Step Math.Max(1, box.Height \ 16)
-                samples.Add(image.GetPixel(box.Left, y))
-                samples.Add(image.GetPixel(box.Right - 1, y))
-            Next
-            Return samples.OrderBy(Function(c) CInt(c.R) + c.G + c.B).ElementAt(samples.Count \ 2)
-        End Function
-
-        ''' <summary>
         ''' The average of the pixels that differ clearly from the box's own background; with no
         ''' clear ink in the box, black or white, whichever stands out from the fill.
         ''' </summary>
@@ -101,17 +86,13 @@ Namespace Services
             For y = box.Top To box.Bottom - 1 Step stepY
                 For x = box.Left To box.Right - 1 Step stepX
                     Dim c = image.GetPixel(x, y)
-                    If Distance(c, sampled) >= 120 Then ink.Add(c)
+                    If OcrService.ColorDistance(c, sampled) >= 120 Then ink.Add(c)
                 Next
             Next
             If ink.Count = 0 Then
                 Return If(fill.R * 0.299 + fill.G * 0.587 + fill.B * 0.114 > 140, Color.Black, Color.White)
             End If
             Return Color.FromArgb(CInt(ink.Average(Function(c) c.R)), CInt(ink.Average(Function(c) c.G)), CInt(ink.Average(Function(c) c.B)))
-        End Function
-
-        Private Shared Function Distance(a As Color, b As Color) As Integer
-            Return Math.Abs(CInt(a.R) - b.R) + Math.Abs(CInt(a.G) - b.G) + Math.Abs(CInt(a.B) - b.B)
         End Function
 
         ''' <summary>

@@ -407,7 +407,7 @@ Namespace Services
             Return ClampRectangle(New Rectangle(finalLeft, finalTop, Math.Max(1, finalRight - finalLeft + 1), Math.Max(1, finalBottom - finalTop + 1)), sourceBitmap.Size)
         End Function
 
-        Private Shared Function SampleBackground(sourceBitmap As Bitmap, area As Rectangle) As Color
+        Friend Shared Function SampleBackground(sourceBitmap As Bitmap, area As Rectangle) As Color
             Dim samples As New List(Of Color)
             Dim stepX As Integer = Math.Max(1, area.Width \ 12)
             Dim stepY As Integer = Math.Max(1, area.Height \ 12)
@@ -425,7 +425,7 @@ Namespace Services
             Return samples.OrderBy(Function(c) CInt(c.R) + CInt(c.G) + CInt(c.B)).ElementAt(samples.Count \ 2)
         End Function
 
-        Private Shared Function ColorDistance(a As Color, b As Color) As Integer
+        Friend Shared Function ColorDistance(a As Color, b As Color) As Integer
             Return Math.Abs(CInt(a.R) - CInt(b.R)) + Math.Abs(CInt(a.G) - CInt(b.G)) + Math.Abs(CInt(a.B) - CInt(b.B))
         End Function
 

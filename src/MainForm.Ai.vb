@@ -30,6 +30,7 @@ Partial Public Class MainForm
             batch.InputTokens += item.Translation.InputTokens
             batch.OutputTokens += item.Translation.OutputTokens
         End If
+        batch.AiTranslated += 1
     End Function
 
     Private Async Sub AnalyzeCurrentAsync(reanalyze As Boolean)
@@ -90,7 +91,7 @@ Partial Public Class MainForm
         If items.Count = 0 OrElse Not EnsureOutputFolder() Then Return
         If items.Any(Function(i) i.SelectedForAi) AndAlso Not PrepareAi() Then Return
         Dim settings = _settings
-        Dim usedPaths As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim usedPaths = ReservedOutputPaths(Nothing)
         Dim summary = Await RunItemsAsync(items,
             Async Function(item, batch, token)
                 If Not item.SelectedForAi Then
@@ -101,7 +102,6 @@ Partial Public Class MainForm
                 Dim review = item.Status = ImageJobStatus.ReviewRequired
                 SetStatus(item, ImageJobStatus.Rendering, "렌더링")
                 Await Task.Run(Function() ImageRenderer.ProcessAndSave(item, settings, True, usedPaths), token)
-                batch.AiTranslated += 1
                 SetStatus(item, If(review, ImageJobStatus.ReviewRequired, ImageJobStatus.Completed), If(review, "검토필요", "완료"))
             End Function)
         ShowItem(_currentItem)

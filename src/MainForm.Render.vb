@@ -61,8 +61,9 @@ Partial Public Class MainForm
         If Not RequireCurrentItem() OrElse Not EnsureOutputFolder() Then Return
         Dim item = _currentItem
         Dim settings = _settings
+        Dim reserved = ReservedOutputPaths(item)
         Try
-            Dim outputPath = Await Task.Run(Function() ImageRenderer.ProcessAndSave(item, settings, HasTranslation(item), New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)))
+            Dim outputPath = Await Task.Run(Function() ImageRenderer.ProcessAndSave(item, settings, HasTranslation(item), reserved))
             SetStatus(item, ImageJobStatus.Completed, "완료")
             MessageBox.Show(Me, "저장했습니다: " & outputPath, "현재 번역본 저장", MessageBoxButtons.OK, MessageBoxIcon.Information)
         Catch ex As Exception
@@ -233,7 +234,7 @@ Partial Public Class MainForm
             _cts = Nothing
             If Not IsDisposed Then SetBusy(False)
         End Try
-        _lblStatus.Text = "작업 완료"
+        _lblStatus.Text = If(token.IsCancellationRequested, "작업 중지", "작업 완료")
         Return summary
     End Function
 
@@ -248,10 +249,22 @@ Partial Public Class MainForm
     Private Async Sub RunGeneralBatchAsync(sender As Object, e As EventArgs)
         If _items.Count = 0 OrElse Not EnsureOutputFolder() Then Return
         Dim settings = _settings
-        Dim usedPaths As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim usedPaths = ReservedOutputPaths(Nothing)
         Dim summary = Await RunItemsAsync(_items.ToList(), Function(item, batch, token) ProcessGeneralAsync(item, settings, usedPaths, batch, token))
         ShowSummary("일반 일괄가공", summary)
     End Sub
+
+    ''' <summary>
+    ''' Paths no output may take: every listed item's source file and, when one item is saved alone,
+    ''' the other items' last outputs.
+    ''' </summary>
+    Private Function ReservedOutputPaths(savedAlone As ImageWorkItem) As HashSet(Of String)
+        Dim reserved As New HashSet(Of String)(_items.Select(Function(i) Path.GetFullPath(i.FilePath)), StringComparer.OrdinalIgnoreCase)
+        For Each other In _items.Where(Function(i) savedAlone IsNot Nothing AndAlso i IsNot savedAlone AndAlso i.OutputPath <> String.Empty)
+            reserved.Add(Path.GetFullPath(other.OutputPath))
+        Next
+        Return reserved
+    End Function
 
     Private Shared Async Function ProcessGeneralAsync(item As ImageWorkItem, settings As AppSettings, usedPaths As ISet(Of String), batch As BatchSummary, token As CancellationToken) As Task
         SetStatus(item, ImageJobStatus.Rendering, "가공 중")

@@ -260,7 +260,8 @@ Namespace Services
 
         ''' <summary>
         ''' OutputFolder + prefix + (product code or file name) + suffix + language code + extension.
-        ''' A name that is the source file or was already used in this run gets _2, _3 ... added.
+        ''' A name that is the source file or is in usedPaths (reserved by the caller or already used in
+        ''' this run) gets _2, _3 ... added.
         ''' </summary>
         Public Shared Function BuildOutputPath(item As ImageWorkItem, settings As AppSettings, translated As Boolean, usedPaths As ISet(Of String)) As String
             Dim baseName = If(settings.UseProductCode AndAlso Not String.IsNullOrWhiteSpace(item.ProductCode), item.ProductCode.Trim(), Path.GetFileNameWithoutExtension(item.FilePath))

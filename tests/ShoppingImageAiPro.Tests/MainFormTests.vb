@@ -59,14 +59,17 @@ Public Class MainFormTests
 
     <Fact>
     Public Sub BatchGoesOnAfterAFailureAndStopCancelsTheRest()
-        Dim folder = NewFolder(), output = Path.Combine(folder, "out")
-        Dim items = {"a", "b", "c", "d"}.Select(Function(n) New ImageWorkItem With {.FilePath = MakeTextImage(Path.Combine(folder, n & ".png"), 80, 40)}).ToList()
+        Dim folder = NewFolder()
+        ' a.jpg is another listed original in the output folder: a.png's output must not take its name.
+        Dim items = {"a.png", "b.png", "a.jpg", "d.png"}.Select(Function(n, i) New ImageWorkItem With {.FilePath = MakeTextImage(Path.Combine(folder, n), 80 + i * 10, 40)}).ToList()
         File.WriteAllText(items(1).FilePath, "broken")
+        Dim original = File.ReadAllBytes(items(2).FilePath)
         Dim form = OpenForm()
+        CType(GetField(form, "_items"), List(Of ImageWorkItem)).AddRange(items)
         Dim settings = CType(GetField(form, "_settings"), AppSettings)
-        settings.OutputFolder = output
+        settings.OutputFolder = folder
         Dim processGeneral = GetType(MainForm).GetMethod("ProcessGeneralAsync", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
-        Dim used As New HashSet(Of String)()
+        Dim used = Invoke(form, "ReservedOutputPaths", New Object() {Nothing})
         Dim work As Func(Of ImageWorkItem, BatchSummary, CancellationToken, Task) =
             Async Function(item, batch, token)
                 Await CType(processGeneral.Invoke(Nothing, {item, settings, used, batch, token}), Task)
@@ -78,7 +81,16 @@ Public Class MainFormTests
         Assert.Equal(2, run.Result.Success)
         Assert.Equal(1, run.Result.Failed)
         Assert.Equal(1, run.Result.Cancelled)
-        Assert.Equal(2, Directory.GetFiles(output).Length)
+        Assert.Equal(original, File.ReadAllBytes(items(2).FilePath))
+        Assert.Equal({Path.Combine(folder, "a_2.jpg"), Path.Combine(folder, "a_3.jpg")}, {items(0).OutputPath, items(2).OutputPath})
+        Using first As New Bitmap(items(0).OutputPath), second As New Bitmap(items(2).OutputPath)
+            Assert.Equal({80, 100}, {first.Width, second.Width})
+        End Using
+        ' Saving one item alone also keeps off the other items' outputs, not its own.
+        Dim reserved = CType(Invoke(form, "ReservedOutputPaths", items(2)), HashSet(Of String))
+        Assert.Contains(items(0).OutputPath, reserved)
+        Assert.DoesNotContain(items(2).OutputPath, reserved)
+        Assert.Equal("작업 중지", CType(GetField(form, "_lblStatus"), Label).Text)
         Assert.Equal("전체 4 | 완료 2 | 실패 1 | 검토필요 0", CType(GetField(form, "_lblSummary"), Label).Text)
         form.Close()
     End Sub

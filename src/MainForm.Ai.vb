@@ -91,7 +91,7 @@ Partial Public Class MainForm
         If items.Count = 0 OrElse Not EnsureOutputFolder() Then Return
         If items.Any(Function(i) i.SelectedForAi) AndAlso Not PrepareAi() Then Return
         Dim settings = _settings
-        Dim usedPaths = ReservedOutputPaths(Nothing)
+        Dim usedPaths = ReservedOutputPaths(items)
         Dim summary = Await RunItemsAsync(items,
             Async Function(item, batch, token)
                 If Not item.SelectedForAi Then

@@ -61,7 +61,7 @@ Partial Public Class MainForm
         If Not RequireCurrentItem() OrElse Not EnsureOutputFolder() Then Return
         Dim item = _currentItem
         Dim settings = _settings
-        Dim reserved = ReservedOutputPaths(item)
+        Dim reserved = ReservedOutputPaths({item})
         Try
             Dim outputPath = Await Task.Run(Function() ImageRenderer.ProcessAndSave(item, settings, HasTranslation(item), reserved))
             SetStatus(item, ImageJobStatus.Completed, "완료")
@@ -249,18 +249,18 @@ Partial Public Class MainForm
     Private Async Sub RunGeneralBatchAsync(sender As Object, e As EventArgs)
         If _items.Count = 0 OrElse Not EnsureOutputFolder() Then Return
         Dim settings = _settings
-        Dim usedPaths = ReservedOutputPaths(Nothing)
+        Dim usedPaths = ReservedOutputPaths(_items)
         Dim summary = Await RunItemsAsync(_items.ToList(), Function(item, batch, token) ProcessGeneralAsync(item, settings, usedPaths, batch, token))
         ShowSummary("일반 일괄가공", summary)
     End Sub
 
     ''' <summary>
-    ''' Paths no output may take: every listed item's source file and, when one item is saved alone,
-    ''' the other items' last outputs.
+    ''' Paths no output of a run over the given items may take: every listed item's source file and
+    ''' the last outputs of the listed items outside the run (one saved alone, failed ones retried).
     ''' </summary>
-    Private Function ReservedOutputPaths(savedAlone As ImageWorkItem) As HashSet(Of String)
+    Private Function ReservedOutputPaths(running As ICollection(Of ImageWorkItem)) As HashSet(Of String)
         Dim reserved As New HashSet(Of String)(_items.Select(Function(i) Path.GetFullPath(i.FilePath)), StringComparer.OrdinalIgnoreCase)
-        For Each other In _items.Where(Function(i) savedAlone IsNot Nothing AndAlso i IsNot savedAlone AndAlso i.OutputPath <> String.Empty)
+        For Each other In _items.Where(Function(i) Not running.Contains(i) AndAlso i.OutputPath <> String.Empty)
             reserved.Add(Path.GetFullPath(other.OutputPath))
         Next
         Return reserved

@@ -69,7 +69,7 @@ Public Class MainFormTests
         Dim settings = CType(GetField(form, "_settings"), AppSettings)
         settings.OutputFolder = folder
         Dim processGeneral = GetType(MainForm).GetMethod("ProcessGeneralAsync", Reflection.BindingFlags.Static Or Reflection.BindingFlags.NonPublic)
-        Dim used = Invoke(form, "ReservedOutputPaths", New Object() {Nothing})
+        Dim used = Invoke(form, "ReservedOutputPaths", items)
         Dim work As Func(Of ImageWorkItem, BatchSummary, CancellationToken, Task) =
             Async Function(item, batch, token)
                 Await CType(processGeneral.Invoke(Nothing, {item, settings, used, batch, token}), Task)
@@ -86,8 +86,8 @@ Public Class MainFormTests
         Using first As New Bitmap(items(0).OutputPath), second As New Bitmap(items(2).OutputPath)
             Assert.Equal({80, 100}, {first.Width, second.Width})
         End Using
-        ' Saving one item alone also keeps off the other items' outputs, not its own.
-        Dim reserved = CType(Invoke(form, "ReservedOutputPaths", items(2)), HashSet(Of String))
+        ' Saving one item alone (or retrying it) also keeps off the other items' outputs, not its own.
+        Dim reserved = CType(Invoke(form, "ReservedOutputPaths", New Object() {New ImageWorkItem() {items(2)}}), HashSet(Of String))
         Assert.Contains(items(0).OutputPath, reserved)
         Assert.DoesNotContain(items(2).OutputPath, reserved)
         Assert.Equal("작업 중지", CType(GetField(form, "_lblStatus"), Label).Text)

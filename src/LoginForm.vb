@@ -206,6 +206,8 @@ Partial Public NotInheritable Class LoginForm
             ' A success flag with a null session also counts as failure, so OK is never returned
             ' without a session.
             If Not result.Success OrElse result.Session Is Nothing Then
+                ' The inputs are enabled first, since a disabled password box cannot take focus.
+                SetBusy(False, result.Message)
                 _txtPassword.SelectAll()
                 _txtPassword.Focus()
                 _lblStatus.Text = result.Message

@@ -39,7 +39,7 @@ Namespace Services
                     ' This is a substring test, so a term also counts when it sits inside a longer
                     ' word.
                     If region.OriginalText.IndexOf(term, StringComparison.OrdinalIgnoreCase) >= 0 AndAlso
-                       region.TranslatedText.IndexOf(term, StringComparison.OrdinalIgnoreCase) < 0 Then
+                       If(region.TranslatedText, String.Empty).IndexOf(term, StringComparison.OrdinalIgnoreCase) < 0 Then
                         region.ReviewRequired = True
                         region.Warning = AppendWarning(region.Warning, "번역 금지어가 변경됨: " & term)
                     End If
@@ -48,7 +48,7 @@ Namespace Services
                 For Each pair In settings.FixedDictionary
                     If String.IsNullOrWhiteSpace(pair.Key) OrElse String.IsNullOrWhiteSpace(pair.Value) Then Continue For
                     If region.OriginalText.IndexOf(pair.Key, StringComparison.OrdinalIgnoreCase) >= 0 AndAlso
-                       region.TranslatedText.IndexOf(pair.Value, StringComparison.OrdinalIgnoreCase) < 0 Then
+                       If(region.TranslatedText, String.Empty).IndexOf(pair.Value, StringComparison.OrdinalIgnoreCase) < 0 Then
                         region.ReviewRequired = True
                         region.Warning = AppendWarning(region.Warning, "고정번역 누락/변경: " & pair.Key & " → " & pair.Value)
                     End If

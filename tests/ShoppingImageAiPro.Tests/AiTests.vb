@@ -67,5 +67,11 @@ Public Class AiTests
         Assert.True(result.Regions(0).ReviewRequired)
         Assert.Contains("2000mAh", result.Regions(0).Warning)
         Assert.Contains("충전기", result.Regions(0).Warning)
+
+        settings.ProtectedTerms.Add("ELTA")
+        result.Regions.Add(New TranslationRegion With {.OriginalText = "ELTA charger", .TranslatedText = Nothing})
+        Call New TranslationValidator().Validate(result, settings)
+        Assert.True(result.Regions(1).ReviewRequired)
+        Assert.Contains("번역문이 비어 있습니다.", result.Regions(1).Warning)
     End Sub
 End Class

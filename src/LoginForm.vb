@@ -22,7 +22,7 @@ Partial Public NotInheritable Class LoginForm
         MinimizeBox = True
         ShowInTaskbar = True
         ClientSize = New Size(430, 390)
-        BackColor = Color.FromArgb(244, 246, 249)
+        BackColor = UiTheme.PageBackColor
         Font = New Font("맑은 고딕", 9.0F)
         AutoScaleMode = AutoScaleMode.Dpi
         UiTheme.TryApplyWindowIcon(Me)
@@ -140,7 +140,7 @@ Partial Public NotInheritable Class LoginForm
         Dim lnkJoin As New LinkLabel() With {
             .Text = "회원가입",
             .AutoSize = True,
-            .LinkColor = Color.FromArgb(35, 101, 220),
+            .LinkColor = UiTheme.PrimaryColor,
             .Margin = Padding.Empty
         }
         AddHandler lnkJoin.LinkClicked, AddressOf JoinClicked

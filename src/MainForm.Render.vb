@@ -32,7 +32,7 @@ Partial Public Class MainForm
     ''' name that the framework adds.
     ''' </summary>
     Private Sub ShowWarning(title As String, ex As Exception)
-        Dim message = If(TypeOf ex Is ArgumentException, ex.Message.Split(ChrW(10))(0).TrimEnd(), ex.Message)
+        Dim message = If(TypeOf ex Is ArgumentException, ex.Message.Split(ControlChars.Lf)(0).TrimEnd(), ex.Message)
         MessageBox.Show(Me, AppLogger.Sanitize(message), title, MessageBoxButtons.OK, MessageBoxIcon.Warning)
     End Sub
 

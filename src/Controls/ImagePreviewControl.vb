@@ -297,7 +297,7 @@ Public Class ImagePreviewControl
 
     Private Sub DrawEmptyMessage(graphics As Graphics)
         Dim titleY = Math.Max(30, ClientSize.Height \ 2 - 80)
-        Using font As New Font("맑은 고딕", 16.0F, FontStyle.Bold), smallFont As New Font("맑은 고딕", 10.0F), brush As New SolidBrush(Color.FromArgb(30, 41, 59)), muted As New SolidBrush(Color.FromArgb(100, 116, 139))
+        Using font As New Font("맑은 고딕", 16.0F, FontStyle.Bold), smallFont As New Font("맑은 고딕", 10.0F), brush As New SolidBrush(UiTheme.TextColor), muted As New SolidBrush(UiTheme.MutedTextColor)
             Using centered As New StringFormat With {.Alignment = StringAlignment.Center}
                 graphics.DrawString("상품 이미지 작업을 시작하세요", font, brush, New RectangleF(12, titleY, Math.Max(1, ClientSize.Width - 24), 65), centered)
                 graphics.DrawString("이미지나 폴더를 이곳에 끌어 놓으세요" & Environment.NewLine & Environment.NewLine & "01 이미지 추가   →   02 번역·편집   →   03 저장" & Environment.NewLine & Environment.NewLine & "일반 크기 조절·워터마크는 API 키 없이 사용할 수 있습니다.", smallFont, muted, New RectangleF(20, titleY + 70, Math.Max(1, ClientSize.Width - 40), 150), centered)

@@ -24,9 +24,9 @@ Public NotInheritable Class FeedbackService
 
     Public Async Function SendAsync(category As String, subject As String, message As String, contact As String,
                                     includeErrorLog As Boolean, screenName As String) As Task(Of JObject)
-        ' The session must be for ProgramId 26, the same value sent as programId, and must have a
-        ' login ID and a token.
-        If _session Is Nothing OrElse _session.ProgramId <> 26 OrElse
+        ' The session must be for ProductInfo.ProgramId, the same value sent as programId, and
+        ' must have a login ID and a token.
+        If _session Is Nothing OrElse _session.ProgramId <> ProductInfo.ProgramId OrElse
             String.IsNullOrWhiteSpace(_session.LoginId) OrElse String.IsNullOrWhiteSpace(_session.SessionToken) Then
             Throw New InvalidOperationException("로그인 세션을 확인할 수 없습니다. 프로그램에 다시 로그인해주세요.")
         End If
@@ -55,7 +55,7 @@ Public NotInheritable Class FeedbackService
         Dim request = New JObject() From {
             {"type", "Submit"},
             {"id", _session.LoginId.Trim()},
-            {"programId", 26},
+            {"programId", ProductInfo.ProgramId},
             {"sessionToken", _session.SessionToken.Trim()},
             {"category", category},
             {"subject", subject},

@@ -449,7 +449,7 @@ Namespace Services
         Private Shared Function NormalizeText(value As String) As String
             If value Is Nothing Then Return String.Empty
             ' CR and LF become spaces, so text spanning lines is stored on one line.
-            Return value.Replace(Convert.ToChar(13), " "c).Replace(Convert.ToChar(10), " "c).Trim()
+            Return value.Replace(ControlChars.Cr, " "c).Replace(ControlChars.Lf, " "c).Trim()
         End Function
 
         Private Shared Function ResolveTesseractLanguages(sourceLanguage As String) As List(Of String)

@@ -149,7 +149,7 @@ Namespace Services
                 String.Join(vbLf, If(settings.ProtectedTerms, New List(Of String)())),
                 String.Join(vbLf, If(settings.FixedDictionary, New Dictionary(Of String, String)()).OrderBy(Function(p) p.Key, StringComparer.OrdinalIgnoreCase).Select(Function(p) p.Key & "=" & p.Value))
             }
-            Return ComputeHash(Encoding.UTF8.GetBytes(String.Join(ChrW(0), parts)))
+            Return ComputeHash(Encoding.UTF8.GetBytes(String.Join(ControlChars.NullChar, parts)))
         End Function
     End Class
 End Namespace

@@ -145,7 +145,7 @@ Public Class ImagePreviewControl
         ' 0.86956525 is 1/1.15, so a wheel step in followed by one out returns to about the same
         ' zoom. The result is clamped to 0.2–6.0, relative to the fit scale.
         Dim factor = If(e.Delta > 0, 1.15F, 0.86956525F)
-        _zoom = CSng(Math.Max(0.2F, Math.Min(6.0F, _zoom * factor)))
+        _zoom = Math.Max(0.2F, Math.Min(6.0F, _zoom * factor))
         RecalculateScrollSize()
         Invalidate()
     End Sub
